@@ -405,6 +405,7 @@ Public Class Form1
         ' Replaces the document with an empty one holding a single layer, so the layer panel lists
         ' the mesh.
         CadSceneGroup.Children.Clear()
+        ListaEntitaSelezionabili.Clear()
         CurrentDoc = New CadDocument()
         Dim layerObj As New Layer("MOD3D_OBJ") With {.Color = New ACadSharp.Color(200, 200, 210)}
         CurrentDoc.Layers.Add(layerObj)
@@ -454,6 +455,7 @@ Public Class Form1
         End If
 
         CadSceneGroup.Children.Clear()
+        ListaEntitaSelezionabili.Clear()
         CurrentDoc = New CadDocument()
         Dim layerStl As New Layer("MOD3D_STL") With {.Color = New ACadSharp.Color(180, 200, 220)}
         CurrentDoc.Layers.Add(layerStl)
