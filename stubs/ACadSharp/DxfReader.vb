@@ -81,6 +81,11 @@ Namespace ACadSharp.IO
             Return block
         End Function
 
+        ''' <summary>The block that an INSERT or DIMENSION names in its 2, if any.</summary>
+        Private Function BlockOf(record As DxfRecord) As BlockRecord
+            Return If(record.Text(2) Is Nothing, Nothing, GetBlock(record.Text(2)))
+        End Function
+
         ''' <summary>A negative 62 means the layer is off.</summary>
         Private Sub ReadLayer(record As DxfRecord)
             Dim layer As Layer = GetLayer(record.Text(2))
@@ -121,7 +126,7 @@ Namespace ACadSharp.IO
                     entity = ReadPolyline(record, records, [next])
                 Case "INSERT"
                     entity = New Insert With {
-                        .Block = GetBlock(record.Text(2)),
+                        .Block = BlockOf(record),
                         .InsertPoint = record.Point(10),
                         .XScale = record.Number(41, 1),
                         .YScale = record.Number(42, 1),
@@ -129,7 +134,7 @@ Namespace ACadSharp.IO
                         .Rotation = record.Angle(50)
                     }
                 Case "DIMENSION"
-                    entity = New Dimension With {.Block = If(record.Text(2) Is Nothing, Nothing, GetBlock(record.Text(2)))}
+                    entity = New Dimension With {.Block = BlockOf(record)}
                 Case "3DFACE"
                     entity = New Face3D With {
                         .FirstCorner = record.Point(10),
@@ -297,8 +302,8 @@ Namespace ACadSharp.IO
             Me.Name = name
         End Sub
 
-        ''' <summary>Splits the file into records. Values keep their spaces only for text (codes 1
-        ''' and 3).</summary>
+        ''' <summary>Splits the file into records, up to EOF. Values keep their spaces only for
+        ''' text (codes 1 and 3).</summary>
         Public Shared Function Parse(bytes As Byte(), encoding As Encoding) As List(Of DxfRecord)
             Dim records As New List(Of DxfRecord)
             Dim current As New DxfRecord("")
@@ -308,6 +313,7 @@ Namespace ACadSharp.IO
                     Dim code As Integer = Integer.Parse(codeLine.Trim(), CultureInfo.InvariantCulture)
                     Dim value As String = If(reader.ReadLine(), "")
                     If code <> 1 AndAlso code <> 3 Then value = value.Trim()
+                    If code = 0 AndAlso value = "EOF" Then Exit While
                     If code = 0 Then
                         current = New DxfRecord(value)
                         records.Add(current)

@@ -143,7 +143,7 @@ Namespace ACadSharp.IO
                     If block IsNot Nothing Then Pair(2, block.Name)
                 Case TypeOf entity Is Insert
                     Dim insert As Insert = DirectCast(entity, Insert)
-                    Pair(2, insert.Block?.Name)
+                    If insert.Block IsNot Nothing Then Pair(2, insert.Block.Name)
                     Point(10, insert.InsertPoint)
                     Pair(41, insert.XScale)
                     Pair(42, insert.YScale)
