@@ -959,7 +959,6 @@ Public Class Form1
         Dim ny As Double = dx / chord
 
         Dim sign As Integer = If(bulge > 0, 1, -1)
-        If Math.Abs(included) > Math.PI Then sign = -sign
 
         Dim cx As Double = midX + sign * d * nx
         Dim cy As Double = midY + sign * d * ny
