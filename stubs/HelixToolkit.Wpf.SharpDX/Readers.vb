@@ -76,7 +76,8 @@ Namespace HelixToolkit.Wpf.SharpDX
             Next
         End Sub
 
-        Private Shared Function ParseVector(parts As String()) As Vector3
+        ''' <summary>Parts 1 to 3 of a split line, as OBJ and ASCII STL write them.</summary>
+        Friend Shared Function ParseVector(parts As String()) As Vector3
             Return New Vector3(Single.Parse(parts(1), CultureInfo.InvariantCulture),
                                Single.Parse(parts(2), CultureInfo.InvariantCulture),
                                Single.Parse(parts(3), CultureInfo.InvariantCulture))
@@ -101,9 +102,7 @@ Namespace HelixToolkit.Wpf.SharpDX
                 Dim corners As Vector3() = Encoding.ASCII.GetString(bytes).Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).
                     Select(Function(l) l.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)).
                     Where(Function(p) p.Length = 4 AndAlso p(0) = "vertex").
-                    Select(Function(p) New Vector3(Single.Parse(p(1), CultureInfo.InvariantCulture),
-                                                   Single.Parse(p(2), CultureInfo.InvariantCulture),
-                                                   Single.Parse(p(3), CultureInfo.InvariantCulture))).ToArray()
+                    Select(AddressOf ObjReader.ParseVector).ToArray()
                 For k As Integer = 0 To corners.Length - 3 Step 3
                     builder.AddTriangle(corners(k), corners(k + 1), corners(k + 2))
                 Next
