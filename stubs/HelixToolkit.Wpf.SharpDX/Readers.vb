@@ -86,9 +86,9 @@ Namespace HelixToolkit.Wpf.SharpDX
 
     Public Class StLReader
 
-        ''' <summary>One Object3D holding every triangle, with no material. A file whose length is
-        ''' 84 bytes plus 50 for each triangle its header counts is binary; any other is read as
-        ''' ASCII, three vertex lines a triangle.</summary>
+        ''' <summary>One Object3D holding every triangle, with no material; none when the file holds
+        ''' no triangle. A file whose length is 84 bytes plus 50 for each triangle its header counts
+        ''' is binary; any other is read as ASCII, three vertex lines a triangle.</summary>
         Public Function Read(path As String) As List(Of Object3D)
             Dim bytes As Byte() = File.ReadAllBytes(path)
             Dim builder As New MeshBuilder()
@@ -107,6 +107,7 @@ Namespace HelixToolkit.Wpf.SharpDX
                     builder.AddTriangle(corners(k), corners(k + 1), corners(k + 2))
                 Next
             End If
+            If builder.TriangleIndices.Count = 0 Then Return New List(Of Object3D)
             Return New List(Of Object3D) From {New Object3D With {.Geometry = builder.ToMeshGeometry3D()}}
         End Function
     End Class
