@@ -50,7 +50,7 @@ Public Class Form1
     Private StiliInfo As Dictionary(Of String, Tuple(Of System.Windows.Media.Color, Double))
 
     ' ---- BUFFER PER LE POLILINEE LARGHE TRASFORMATE IN 3D ----
-    Private WidePolylinesMeshBuilder As HelixToolkit.Wpf.SharpDX.MeshBuilder
+    Private WidePolylinesMeshBuilder As Dictionary(Of System.Windows.Media.Color, HelixToolkit.Wpf.SharpDX.MeshBuilder)
 
     ' MODIFICA: CarattereBuilder per i Billboard in modalità nativa 3D
     Private CadTextBuilder As HelixToolkit.Wpf.SharpDX.BillboardText3D
@@ -406,6 +406,8 @@ Public Class Form1
         ' the mesh.
         CadSceneGroup.Children.Clear()
         ListaEntitaSelezionabili.Clear()
+        EntitaCorrenteSelezionata = Nothing
+        EvidenziaEntitaSelezionata()
         CurrentDoc = New CadDocument()
         Dim layerObj As New Layer("MOD3D_OBJ") With {.Color = New ACadSharp.Color(200, 200, 210)}
         CurrentDoc.Layers.Add(layerObj)
@@ -456,6 +458,8 @@ Public Class Form1
 
         CadSceneGroup.Children.Clear()
         ListaEntitaSelezionabili.Clear()
+        EntitaCorrenteSelezionata = Nothing
+        EvidenziaEntitaSelezionata()
         CurrentDoc = New CadDocument()
         Dim layerStl As New Layer("MOD3D_STL") With {.Color = New ACadSharp.Color(180, 200, 220)}
         CurrentDoc.Layers.Add(layerStl)
@@ -528,6 +532,16 @@ Public Class Form1
     ' Include i builder specifici per retino e facce piene opache (Solid Pie) ottimizzati.
     ' =========================================================================================
     Private Sub RenderizzaDocumentoCad(Optional eseguiZoom As Boolean = True)
+        ' An OBJ/STL document holds no entity, so its meshes stay in the scene and show while its
+        ' MOD3D_ layer is on.
+        Dim layerMesh As Layer = CurrentDoc.Layers.FirstOrDefault(Function(l) l.Name.StartsWith("MOD3D_"))
+        If exx <> 0 AndAlso layerMesh IsNot Nothing Then
+            For Each modello As HelixToolkit.Wpf.SharpDX.Element3D In CadSceneGroup.Children
+                modello.IsRendering = layerMesh.IsOn
+            Next
+            Return
+        End If
+
         ' Rebuilds the whole scene from CurrentDoc. The selection is cleared first because
         ' pickable entries hold world-space segments from the previous build.
         ListaEntitaSelezionabili.Clear()
@@ -547,7 +561,7 @@ Public Class Form1
         BuildersPerStile = New Dictionary(Of String, HelixToolkit.Wpf.SharpDX.LineBuilder)
         StiliInfo = New Dictionary(Of String, Tuple(Of System.Windows.Media.Color, Double))
 
-        WidePolylinesMeshBuilder = New HelixToolkit.Wpf.SharpDX.MeshBuilder()
+        WidePolylinesMeshBuilder = New Dictionary(Of System.Windows.Media.Color, HelixToolkit.Wpf.SharpDX.MeshBuilder)
         CadTextBuilder = New HelixToolkit.Wpf.SharpDX.BillboardText3D()
 
         ' Top-level entities start with the identity transform and ByLayer as the parent colour.
@@ -577,19 +591,21 @@ Public Class Form1
             CadSceneGroup.Children.Add(lineModel)
         Next
 
-        Dim wideMeshGeom As HelixToolkit.Wpf.SharpDX.MeshGeometry3D = WidePolylinesMeshBuilder.ToMeshGeometry3D()
-        If wideMeshGeom IsNot Nothing AndAlso wideMeshGeom.Positions IsNot Nothing AndAlso wideMeshGeom.Positions.Count > 0 Then
-            wideMeshGeom.UpdateBounds()
-            DisegnoMin = Vector3.Min(DisegnoMin, wideMeshGeom.Bound.Minimum)
-            DisegnoMax = Vector3.Max(DisegnoMax, wideMeshGeom.Bound.Maximum)
+        For Each kvp In WidePolylinesMeshBuilder
+            Dim wideMeshGeom As HelixToolkit.Wpf.SharpDX.MeshGeometry3D = kvp.Value.ToMeshGeometry3D()
+            If wideMeshGeom IsNot Nothing AndAlso wideMeshGeom.Positions IsNot Nothing AndAlso wideMeshGeom.Positions.Count > 0 Then
+                wideMeshGeom.UpdateBounds()
+                DisegnoMin = Vector3.Min(DisegnoMin, wideMeshGeom.Bound.Minimum)
+                DisegnoMax = Vector3.Max(DisegnoMax, wideMeshGeom.Bound.Maximum)
 
-            Dim wideMeshModel As New HelixToolkit.Wpf.SharpDX.MeshGeometryModel3D With {
-            .Geometry = wideMeshGeom,
-            .Material = HelixToolkit.Wpf.SharpDX.DiffuseMaterials.White,
-            .CullMode = CullMode.None
-        }
-            CadSceneGroup.Children.Add(wideMeshModel)
-        End If
+                Dim wideMeshModel As New HelixToolkit.Wpf.SharpDX.MeshGeometryModel3D With {
+                .Geometry = wideMeshGeom,
+                .Material = New HelixToolkit.Wpf.SharpDX.DiffuseMaterial With {.DiffuseColor = New SharpDX.Color4(kvp.Key.R / 255.0F, kvp.Key.G / 255.0F, kvp.Key.B / 255.0F, 1.0F)},
+                .CullMode = CullMode.None
+            }
+                CadSceneGroup.Children.Add(wideMeshModel)
+            End If
+        Next
 
         If CadTextBuilder.TextInfo.Count > 0 Then
             Dim txtGeoModel3D As New HelixToolkit.Wpf.SharpDX.BillboardTextModel3D With {
@@ -758,7 +774,7 @@ Public Class Form1
                 ' A segment with both width and bulge takes the arc branch and is drawn as a thin
                 ' arc.
                 If (sw1 > 0.0001 OrElse ew2 > 0.0001) AndAlso Math.Abs(v1.Bulge) <= 0.0001 Then
-                    AggiungiSegmentoLargo(builder, v1.Location.X, v1.Location.Y, v2.Location.X, v2.Location.Y, pline.Elevation, sw1, ew2, transform, oggettoSelezionabile)
+                    AggiungiSegmentoLargo(builder, v1.Location.X, v1.Location.Y, v2.Location.X, v2.Location.Y, pline.Elevation, sw1, ew2, coloreWpf, transform, oggettoSelezionabile)
                 ElseIf Math.Abs(v1.Bulge) > 0.0001 Then
                     AggiungiSegmentoBulge(builder, v1.Location.X, v1.Location.Y, v2.Location.X, v2.Location.Y, pline.Elevation, v1.Bulge, transform, oggettoSelezionabile)
                 Else
@@ -1058,10 +1074,10 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Builds a wide straight segment as one quad in WidePolylinesMeshBuilder. Start and end widths
-    ''' may differ, which gives a tapered quad.
+    ''' Builds a wide straight segment as one quad in the WidePolylinesMeshBuilder mesh of its
+    ''' colour. Start and end widths may differ, which gives a tapered quad.
     ''' </summary>
-    Private Sub AggiungiSegmentoLargo(builder As LineBuilder, x1 As Double, y1 As Double, x2 As Double, y2 As Double, z As Double, w1 As Double, w2 As Double, transform As SharpDX.Matrix, Optional itemSel As EntitaSelezionabile = Nothing)
+    Private Sub AggiungiSegmentoLargo(builder As LineBuilder, x1 As Double, y1 As Double, x2 As Double, y2 As Double, z As Double, w1 As Double, w2 As Double, colore As System.Windows.Media.Color, transform As SharpDX.Matrix, Optional itemSel As EntitaSelezionabile = Nothing)
         Dim dx As Double = x2 - x1
         Dim dy As Double = y2 - y1
         Dim length As Double = Math.Sqrt(dx * dx + dy * dy)
@@ -1086,7 +1102,10 @@ Public Class Form1
 
         ' Only the cross edge at the start goes to the line builder and the pickable segments. The
         ' body is drawn by the quad alone.
-        WidePolylinesMeshBuilder.AddQuad(p1l, p1r, p2r, p2l)
+        If Not WidePolylinesMeshBuilder.ContainsKey(colore) Then
+            WidePolylinesMeshBuilder(colore) = New HelixToolkit.Wpf.SharpDX.MeshBuilder()
+        End If
+        WidePolylinesMeshBuilder(colore).AddQuad(p1l, p1r, p2r, p2l)
         AggiungiLineaSelezionabile(builder, itemSel, p1l, p1r)
     End Sub
 
@@ -1173,7 +1192,7 @@ Public Class Form1
         If String.IsNullOrEmpty(rawText) Then Return String.Empty
 
         ' \P is the MText paragraph break.
-        Dim cleaned As String = rawText.Replace("\P", Environment.NewLine).Replace("\p", Environment.NewLine)
+        Dim cleaned As String = rawText.Replace("\P", Environment.NewLine)
 
         ' Percent codes become diameter, degree and plus-minus signs.
         cleaned = cleaned.Replace("%%c", "Ø").Replace("%%C", "Ø").Replace("%%d", "°").Replace("%%D", "°").Replace("%%p", "±").Replace("%%P", "±")
@@ -1333,12 +1352,11 @@ Public Class Form1
 
         Dim ortCamera = TryCast(CadViewport.Camera, HelixToolkit.Wpf.SharpDX.OrthographicCamera)
         If ortCamera IsNot Nothing Then
-            ' Always leaves the camera looking down −Z with +Y up, whatever the caller set before.
-            ' The position is 1000 above the centre. Cameras that are not orthographic are left
+            ' Keeps the view direction and up direction the caller set. The position is 1000 back
+            ' from the centre along the view direction. Cameras that are not orthographic are left
             ' untouched.
-            ortCamera.LookDirection = New Vector3D(0, 0, -1000)
-            ortCamera.UpDirection = New Vector3D(0, 1, 0)
-            ortCamera.Position = New Point3D(centroX, centroY, centroZ + 1000)
+            ortCamera.LookDirection = ortCamera.LookDirection * (1000 / ortCamera.LookDirection.Length)
+            ortCamera.Position = New Point3D(centroX, centroY, centroZ) - ortCamera.LookDirection
             ortCamera.Width = nuovaLarghezzaCamera
         End If
     End Sub

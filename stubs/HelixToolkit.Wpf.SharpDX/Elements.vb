@@ -3,6 +3,7 @@
 Namespace HelixToolkit.Wpf.SharpDX
 
     Public MustInherit Class Element3D
+        Public Property IsRendering As Boolean = True
     End Class
 
     Public MustInherit Class Light3D
