@@ -76,11 +76,11 @@ Public Class Form1
     ' --- COMBOBOX SCALA STAMPA ---
     Private CmbScalaStampa As ComboBox
 
-    ' --- VARIABILE GLOBALE TIPOAZIONE --- 
+    ' --- TIPO DI DOCUMENTO APERTO ---
     ' 0 = Documento CAD (DXF/DWG) 
     ' 3 = File OBJ
     ' 4 = File STL
-    Private exx As Integer
+    Private TipoDocumentoAperto As Integer
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Text = "CADvet Mini CAD 2D/3D -1.0.0.0"
         Me.Size = New System.Drawing.Size(1100, 750)
@@ -364,7 +364,7 @@ Public Class Form1
                 ' The extension is lower-cased so ".DWG" and ".dwg" match alike.
                 Dim ext As String = Path.GetExtension(ofd.FileName).ToLower()
                 ' impostazione flag riconoscimento tipo documento aperto: CAD.
-                exx = 0
+                TipoDocumentoAperto = 0
                 If ext = ".dwg" Then
                     Using reader As New DwgReader(ofd.FileName)
                         CurrentDoc = reader.Read()
@@ -379,11 +379,11 @@ Public Class Form1
                     AggiornaListaLayers()
                     ' impostazione flag riconoscimento tipo documento aperto: OBJ.
                 ElseIf ext = ".obj" Then
-                    exx = 3
+                    TipoDocumentoAperto = 3
                     ApriFileObj(ofd.FileName)
                     ' impostazione flag riconoscimento tipo documento aperto: STL.
                 ElseIf ext = ".stl" Then
-                    exx = 4
+                    TipoDocumentoAperto = 4
                     ApriFileStl(ofd.FileName)
                 End If
             End If
@@ -490,7 +490,7 @@ Public Class Form1
     Private Sub SalvaFileCad(isDwg As Boolean)
         If CurrentDoc Is Nothing Then Return
         'blocco salvataggio file se OBJ o STL
-        If exx <> 0 Then
+        If TipoDocumentoAperto <> 0 Then
             MessageBox.Show("Il formato non può essere esportato!", "CAD", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Else
             'solo se CAD
@@ -535,7 +535,7 @@ Public Class Form1
         ' An OBJ/STL document holds no entity, so its meshes stay in the scene and show while its
         ' MOD3D_ layer is on.
         Dim layerMesh As Layer = CurrentDoc.Layers.FirstOrDefault(Function(l) l.Name.StartsWith("MOD3D_"))
-        If exx <> 0 AndAlso layerMesh IsNot Nothing Then
+        If TipoDocumentoAperto <> 0 AndAlso layerMesh IsNot Nothing Then
             For Each modello As HelixToolkit.Wpf.SharpDX.Element3D In CadSceneGroup.Children
                 modello.IsRendering = layerMesh.IsOn
             Next
