@@ -340,14 +340,14 @@ Public Class Form1
         Else
             ' Estrae solo il numero denominatore (es. da "1:100" ottiene 100.0)
             Dim partiScala() As String = sceltaScala.Split(":"c)
-            Dim denomDoubles As Double = 100.0
+            Dim denominatore As Double = 100.0
             If partiScala.Length = 2 Then
-                Double.TryParse(partiScala(1), denomDoubles)
+                Double.TryParse(partiScala(1), denominatore)
             End If
 
             ' Drawing units are always taken as metres here. At 1:100, 1 unit becomes 10 mm on
             ' paper.
-            AvviaStampaVettoriale(denomDoubles, cadInMetri:=True, fitToPage:=False)
+            AvviaStampaVettoriale(denominatore, cadInMetri:=True, fitToPage:=False)
         End If
     End Sub
 
@@ -819,12 +819,12 @@ Public Class Form1
             End If
 
         ElseIf TypeOf ent Is Dimension Then
-            Dim dim1 As Dimension = CType(ent, Dimension)
-            If dim1.Block IsNot Nothing Then
+            Dim quota As Dimension = CType(ent, Dimension)
+            If quota.Block IsNot Nothing Then
                 ' Dimension block geometry is drawn with the caller's transform only. As with
                 ' inserts, each child becomes a separate pickable entry.
-                Dim refColor As ACadSharp.Color = If(dim1.Color.IsByLayer AndAlso dim1.Layer IsNot Nothing, dim1.Layer.Color, dim1.Color)
-                For Each child In dim1.Block.Entities
+                Dim refColor As ACadSharp.Color = If(quota.Color.IsByLayer AndAlso quota.Layer IsNot Nothing, quota.Layer.Color, quota.Color)
+                For Each child In quota.Block.Entities
                     ElaboraEntita(child, transform, refColor)
                 Next
             End If
@@ -841,11 +841,11 @@ Public Class Form1
                 Dim finalTransform As SharpDX.Matrix = scaleMat * rotMat * transMat * transform
                 ' The colour passed down is already resolved from ByLayer. A ByBlock child of a
                 ' ByLayer insert therefore gets the insert's layer colour.
-                Dim color1 As ACadSharp.Color = If(blkRef.Color.IsByLayer AndAlso blkRef.Layer IsNot Nothing, blkRef.Layer.Color, blkRef.Color)
+                Dim refColor As ACadSharp.Color = If(blkRef.Color.IsByLayer AndAlso blkRef.Layer IsNot Nothing, blkRef.Layer.Color, blkRef.Color)
                 For Each child In blkRef.Block.Entities
                     ' Children are passed without entitaPadre. Each becomes its own pickable entry
                     ' that points at the child entity, with segments in world space.
-                    ElaboraEntita(child, finalTransform, color1)
+                    ElaboraEntita(child, finalTransform, refColor)
                 Next
             End If
         ElseIf TypeOf ent Is PolyfaceMesh Then
@@ -1722,17 +1722,17 @@ Public Class Form1
 
         If GridLayers.Columns(e.ColumnIndex).Name = "ColOn" Then
             Dim row As DataGridViewRow = GridLayers.Rows(e.RowIndex)
-            Dim semLayer As Layer = TryCast(row.Tag, Layer)
+            Dim layerCad As Layer = TryCast(row.Tag, Layer)
 
-            If semLayer IsNot Nothing Then
+            If layerCad IsNot Nothing Then
                 Dim isChecked As Boolean = CBool(row.Cells("ColOn").Value)
                 ' ElaboraEntita skips frozen layers even when they are on, so switching a layer on
                 ' also clears Frozen. Switching off sets only IsOn and leaves Frozen as it was.
-                semLayer.IsOn = isChecked
+                layerCad.IsOn = isChecked
 
                 ' Scongela il layer quando viene riacceso
-                If isChecked AndAlso semLayer.Flags.HasFlag(LayerFlags.Frozen) Then
-                    semLayer.Flags = semLayer.Flags And (Not LayerFlags.Frozen)
+                If isChecked AndAlso layerCad.Flags.HasFlag(LayerFlags.Frozen) Then
+                    layerCad.Flags = layerCad.Flags And (Not LayerFlags.Frozen)
                 End If
 
                 RenderizzaDocumentoCad(False) ' Applica visibilità senza resettare l'inquadratura
@@ -1746,9 +1746,9 @@ Public Class Form1
         ' Apre il selettore colore standard di Windows sulla colonna dei quadratini
         If GridLayers.Columns(e.ColumnIndex).Name = "ColColor" Then
             Dim row As DataGridViewRow = GridLayers.Rows(e.RowIndex)
-            Dim semLayer As Layer = TryCast(row.Tag, Layer)
+            Dim layerCad As Layer = TryCast(row.Tag, Layer)
 
-            If semLayer IsNot Nothing Then
+            If layerCad IsNot Nothing Then
                 Using cd As New ColorDialog()
                     cd.Color = row.Cells("ColColor").Style.BackColor
                     ' The picked colour is stored on the layer as a true colour, replacing any
@@ -1758,7 +1758,7 @@ Public Class Form1
                         row.Cells("ColColor").Style.SelectionBackColor = cd.Color
 
                         ' Salva il nuovo colore nell'oggetto layer
-                        semLayer.Color = New ACadSharp.Color(cd.Color.R, cd.Color.G, cd.Color.B)
+                        layerCad.Color = New ACadSharp.Color(cd.Color.R, cd.Color.G, cd.Color.B)
                         RenderizzaDocumentoCad(False)
                     End If
                 End Using
@@ -1769,10 +1769,10 @@ Public Class Form1
     Private Sub ImpostaTuttiILayer(stato As Boolean)
         If CurrentDoc Is Nothing Then Return
 
-        For Each semLayer As Layer In CurrentDoc.Layers
-            semLayer.IsOn = stato
-            If stato AndAlso semLayer.Flags.HasFlag(LayerFlags.Frozen) Then
-                semLayer.Flags = semLayer.Flags And (Not LayerFlags.Frozen)
+        For Each layerCad As Layer In CurrentDoc.Layers
+            layerCad.IsOn = stato
+            If stato AndAlso layerCad.Flags.HasFlag(LayerFlags.Frozen) Then
+                layerCad.Flags = layerCad.Flags And (Not LayerFlags.Frozen)
             End If
         Next
 
@@ -1817,11 +1817,11 @@ Public Class Form1
         ' Pick tolerance is 1.5% of the visible width, so it stays about the same size on screen
         ' at any zoom. A width of 200 gives 3 drawing units. Without an orthographic camera it is
         ' 1 unit.
-        Dim flatZoomScala As Single = If(ortCamera IsNot Nothing, CSng(ortCamera.Width * 0.015), 1.0F)
+        Dim tolleranzaSelezione As Single = If(ortCamera IsNot Nothing, CSng(ortCamera.Width * 0.015), 1.0F)
 
         ' Raggio di tolleranza minimo della mira
         Dim entitaPiuVicina As EntitaSelezionabile = Nothing
-        Dim minDistanza As Single = flatZoomScala
+        Dim minDistanza As Single = tolleranzaSelezione
 
         ' Test di distanza tra il raggio e ogni singolo segmento
         For Each entitaOggetto As EntitaSelezionabile In ListaEntitaSelezionabili
@@ -1945,13 +1945,13 @@ Public Class Form1
 
         Dim righe As String() = testo.Split(New String() {Environment.NewLine}, StringSplitOptions.None)
         Dim lunghezzaRigaMax As Integer = righe.Max(Function(r) r.Length)
-        Dim metaSpessore As Single = (lunghezzaRigaMax * altezzaCad * 0.55F) / 2.0F
-        Dim metaSoIndice As Single = (righe.Length * altezzaCad * 1.2F) / 2.0F
+        Dim metaLarghezza As Single = (lunghezzaRigaMax * altezzaCad * 0.55F) / 2.0F
+        Dim metaAltezza As Single = (righe.Length * altezzaCad * 1.2F) / 2.0F
 
-        Dim pBL As New Vector3(posFinale.X - metaSpessore, posFinale.Y - metaSoIndice, posFinale.Z)
-        Dim pBR As New Vector3(posFinale.X + metaSpessore, posFinale.Y - metaSoIndice, posFinale.Z)
-        Dim pTR As New Vector3(posFinale.X + metaSpessore, posFinale.Y + metaSoIndice, posFinale.Z)
-        Dim pTL As New Vector3(posFinale.X - metaSpessore, posFinale.Y + metaSoIndice, posFinale.Z)
+        Dim pBL As New Vector3(posFinale.X - metaLarghezza, posFinale.Y - metaAltezza, posFinale.Z)
+        Dim pBR As New Vector3(posFinale.X + metaLarghezza, posFinale.Y - metaAltezza, posFinale.Z)
+        Dim pTR As New Vector3(posFinale.X + metaLarghezza, posFinale.Y + metaAltezza, posFinale.Z)
+        Dim pTL As New Vector3(posFinale.X - metaLarghezza, posFinale.Y + metaAltezza, posFinale.Z)
 
         itemSel.Segmenti.Add(Tuple.Create(pBL, pBR))
         itemSel.Segmenti.Add(Tuple.Create(pBR, pTR))
@@ -2035,7 +2035,7 @@ Public Class Form1
         Dim originY As Single = CSng(rectArea.Top + (rectArea.Height - finalHeight) / 2.0F)
         ' Every pen gets this same width, so lineweights from OttieniSpessoreEffettivo do not
         ' reach the print.
-        Dim aggiustamentoSpessoreGridline As Single = 0.5905512F
+        Dim spessorePenna As Single = 0.5905512F
 
         ' --- DISEGNO CARTOGRAFICO DEI VETTORI MAPPATI - Versione ottimizzata Pen Cache ---
         ' Utilizziamo un Pool di Penne GDI per evitare Out of Memory Exception e HandleExhaustion
@@ -2059,7 +2059,7 @@ Public Class Form1
                 Dim linePen As System.Drawing.Pen = Nothing
                 If Not penCache.TryGetValue(rgbColor, linePen) Then
                     ' Se la penna con questo specifico colore non esiste, creala e aggiungila al dizionario cache
-                    linePen = New System.Drawing.Pen(rgbColor, aggiustamentoSpessoreGridline)
+                    linePen = New System.Drawing.Pen(rgbColor, spessorePenna)
                     penCache(rgbColor) = linePen
                 End If
 
