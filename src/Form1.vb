@@ -672,7 +672,7 @@ Public Class Form1
     ''' </summary>
     Private Function OttieniSpessoreEffettivo(ent As Entity) As Double
         Dim selectedWeight As LineWeightType = ent.LineWeight
-        If CInt(selectedWeight) = -1 AndAlso ent.Layer IsNot Nothing Then
+        If selectedWeight = LineWeightType.ByLayer AndAlso ent.Layer IsNot Nothing Then
             selectedWeight = ent.Layer.LineWeight
         End If
 
@@ -765,7 +765,7 @@ Public Class Form1
 
             For i As Integer = 0 To lastSegmentIndex
                 Dim v1 As LwPolyline.Vertex = pline.Vertices(i)
-                Dim v2 As LwPolyline.Vertex = pline.Vertices(CInt((i + 1) Mod vCount))
+                Dim v2 As LwPolyline.Vertex = pline.Vertices((i + 1) Mod vCount)
                 ' Width and bulge are read from the segment's start vertex. ConstantWidth, when
                 ' above zero, overrides the per-vertex widths.
                 Dim sw1 As Double = If(pline.ConstantWidth > 0.0, pline.ConstantWidth, v1.StartWidth)
@@ -793,7 +793,7 @@ Public Class Form1
                 Dim lastSegmentIndex As Integer = If(pline2D.IsClosed, vertices.Count - 1, vertices.Count - 2)
                 For i As Integer = 0 To lastSegmentIndex
                     Dim v1 As Vertex2D = vertices(i)
-                    Dim v2 As Vertex2D = vertices(CInt((i + 1) Mod vertices.Count))
+                    Dim v2 As Vertex2D = vertices((i + 1) Mod vertices.Count)
                     Dim p1 As New Vector3(CSng(v1.Location.X), CSng(v1.Location.Y), CSng(v1.Location.Z))
                     Dim p2 As New Vector3(CSng(v2.Location.X), CSng(v2.Location.Y), CSng(v2.Location.Z))
                     p1 = Vector3.TransformCoordinate(p1, transform)
@@ -809,7 +809,7 @@ Public Class Form1
                 Dim lastSegmentIndex As Integer = If(pline3D.IsClosed, vertices.Count - 1, vertices.Count - 2)
                 For i As Integer = 0 To lastSegmentIndex
                     Dim v1 As Vertex3D = vertices(i)
-                    Dim v2 As Vertex3D = vertices(CInt((i + 1) Mod vertices.Count))
+                    Dim v2 As Vertex3D = vertices((i + 1) Mod vertices.Count)
                     Dim p1 As New Vector3(CSng(v1.Location.X), CSng(v1.Location.Y), CSng(v1.Location.Z))
                     Dim p2 As New Vector3(CSng(v2.Location.X), CSng(v2.Location.Y), CSng(v2.Location.Z))
                     p1 = Vector3.TransformCoordinate(p1, transform)
@@ -1445,7 +1445,7 @@ Public Class Form1
             ' -- STEP 3: COSTRUZIONE DEL CONTORNO VETTORIALE DEL RETINO --
             For i As Integer = 0 To cleanBoundary.Count - 1
                 ' The Mod adds the closing edge from the last point back to the first.
-                lnBuilder.AddLine(cleanBoundary(i), cleanBoundary(CInt((i + 1) Mod cleanBoundary.Count)))
+                lnBuilder.AddLine(cleanBoundary(i), cleanBoundary((i + 1) Mod cleanBoundary.Count))
             Next
 
             ' -- STEP 4: RIEMPIMENTO SUPERFICIE PONENDO TUTTA L'AREA PRECEDENTE IN UNA MESH 3D --
@@ -2031,8 +2031,8 @@ Public Class Form1
         Dim finalHeight As Single = CSng(heightCAD * fattoreDiZoom)
 
         ' Centra il disegno nell'area stampabile del foglio
-        Dim originX As Single = CSng(rectArea.Left + (rectArea.Width - finalWidth) / 2.0F)
-        Dim originY As Single = CSng(rectArea.Top + (rectArea.Height - finalHeight) / 2.0F)
+        Dim originX As Single = rectArea.Left + (rectArea.Width - finalWidth) / 2.0F
+        Dim originY As Single = rectArea.Top + (rectArea.Height - finalHeight) / 2.0F
         ' Every pen gets this same width, so lineweights from OttieniSpessoreEffettivo do not
         ' reach the print.
         Dim spessorePenna As Single = 0.5905512F
