@@ -52,7 +52,7 @@ Public Class Form1
     ' ---- BUFFER PER LE POLILINEE LARGHE TRASFORMATE IN 3D ----
     Private WidePolylinesMeshBuilder As Dictionary(Of System.Windows.Media.Color, HelixToolkit.Wpf.SharpDX.MeshBuilder)
 
-    ' MODIFICA: CarattereBuilder per i Billboard in modalità nativa 3D
+    ' CadTextBuilder per i Billboard in modalità nativa 3D
     Private CadTextBuilder As HelixToolkit.Wpf.SharpDX.BillboardText3D
 
     ' Cartella base per risolvere i percorsi relativi delle immagini linkate (.png, .jpg)
@@ -64,7 +64,7 @@ Public Class Form1
     Private DisegnoMin As New Vector3(Single.MaxValue, Single.MaxValue, Single.MaxValue)
     Private DisegnoMax As New Vector3(Single.MinValue, Single.MinValue, Single.MinValue)
 
-    ' BUFFER RETTIFICATO: Supporta nativamente pieni Solidi Pieni Piani Opachi (3DFACE/PolyfaceMesh)
+    ' BUFFER PER I SOLIDI PIANI OPACHI (3DFACE/PolyfaceMesh) E PER I RETINI
     Private HatchMeshBuilders As Dictionary(Of System.Windows.Media.Color, HelixToolkit.Wpf.SharpDX.MeshBuilder)
     Private Faces3DMeshBuilders As Dictionary(Of System.Windows.Media.Color, HelixToolkit.Wpf.SharpDX.MeshBuilder)
 
@@ -234,7 +234,7 @@ Public Class Form1
             }
         AddHandler btnView3D.Click, AddressOf ImpostaModalita3D
         toolbar.Controls.Add(btnView3D)
-        ' AGGIUNTA DELLA COMBOBOX PER SCALA DI STAMPA
+        ' COMBOBOX PER SCALA DI STAMPA
         CmbScalaStampa = New ComboBox With {
                 .Left = 550,
                 .Top = 8,
@@ -391,7 +391,7 @@ Public Class Form1
     End Sub
 
     ' ============================================================================
-    ' FUNZIONE AGGIUNTA: Gestione file OBJ (Modelli 3D libreria HelixToolkit)
+    ' Gestione file OBJ (Modelli 3D libreria HelixToolkit)
     ' ============================================================================
     Private Sub ApriFileObj(percorsoObj As String)
         Dim reader As New HelixToolkit.Wpf.SharpDX.ObjReader()
@@ -445,7 +445,7 @@ Public Class Form1
     End Sub
 
     ' ============================================================================
-    ' FUNZIONE AGGIUNTA: Gestione file STL (Modelli 3D libreria HelixToolkit)
+    ' Gestione file STL (Modelli 3D libreria HelixToolkit)
     ' ============================================================================
     Private Sub ApriFileStl(percorsoStl As String)
         Dim reader As New HelixToolkit.Wpf.SharpDX.StLReader()
@@ -527,7 +527,7 @@ Public Class Form1
     End Sub
 
     ' =========================================================================================
-    ' FUNZIONE RETTIFICATA: Utilizza WidePolylinesMeshBuilder per accorpare le polilinee larghe
+    ' Utilizza WidePolylinesMeshBuilder per accorpare le polilinee larghe
     ' e i testi vengono generati e passati in modalità vettoriale nativa 3D.
     ' Include i builder specifici per retino e facce piene opache (Solid Pie) ottimizzati.
     ' =========================================================================================
@@ -1110,7 +1110,7 @@ Public Class Form1
     End Sub
 
     ' =========================================================================================
-    ' FUNZIONE RETTIFICATA: Estrazione coordinate vettoriali nativa dal testo per 
+    ' Estrazione coordinate vettoriali nativa dal testo per 
     ' caratteri di progetto. Inserisce i contorni dei caratteri nel LineBuilder dello stile testo.
     ' =========================================================================================
     Private Sub AggiungiTestoAllaScena(testo As String, posizione As Vector3, coloreWpf As System.Windows.Media.Color, altezzaCad As Single, Optional allineamento As System.Windows.HorizontalAlignment = System.Windows.HorizontalAlignment.Left, Optional itemSel As EntitaSelezionabile = Nothing, Optional angoloRad As Single = 0.0F)
@@ -1362,8 +1362,7 @@ Public Class Form1
     End Sub
 
     ' =========================================================================================
-    ' FUNZIONE RETTIFICATA PER SUPPORTARE L'ACCORPAMENTO BULGE POLILINEE 
-    ' E GENERAZIONE STRUTTURA FACCE 3D / RETINI
+    ' GENERAZIONE STRUTTURA FACCE 3D / RETINI
     ' =========================================================================================
 #Region "SEZIONE RETINO CAD CON APPROCCIO CAMBIO MATERIALE - ctrl-k-v"
     ' =========================================================================================
@@ -2037,7 +2036,7 @@ Public Class Form1
         ' reach the print.
         Dim spessorePenna As Single = 0.5905512F
 
-        ' --- DISEGNO CARTOGRAFICO DEI VETTORI MAPPATI - Versione ottimizzata Pen Cache ---
+        ' --- DISEGNO CARTOGRAFICO DEI VETTORI MAPPATI ---
         ' Utilizziamo un Pool di Penne GDI per evitare Out of Memory Exception e HandleExhaustion
         Dim penCache As New Dictionary(Of System.Drawing.Color, System.Drawing.Pen)
 
