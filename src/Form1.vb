@@ -176,9 +176,7 @@ Public Class Form1
 
         HostControl.Child = CadViewport
         CreaPannelloLayers()
-        HostControl.Child = CadViewport
 
-        Me.Controls.Add(HostControl)
         Me.Controls.Add(HostControl)
 
         CreaBarraStrumenti()
@@ -702,10 +700,6 @@ Public Class Form1
         If oggettoSelezionabile Is Nothing Then
             oggettoSelezionabile = New EntitaSelezionabile() With {.CadEntity = ent, .Colore = coloreWpf}
             ListaEntitaSelezionabili.Add(oggettoSelezionabile)
-        End If
-
-        If ent.Layer IsNot Nothing AndAlso (Not ent.Layer.IsOn OrElse ent.Layer.Flags.HasFlag(LayerFlags.Frozen)) Then
-            Return
         End If
 
         If TypeOf ent Is Line Then
@@ -1324,11 +1318,6 @@ Public Class Form1
     Private Sub EseguiZoomEstensioni()
         ' Se le coordinate limite non sono valide lascia invariata l'inquadratura
         If DisegnoMin.X >= DisegnoMax.X OrElse DisegnoMin.Y >= DisegnoMax.Y Then
-            Return
-        End If
-
-        If DisegnoMin.X >= DisegnoMax.X OrElse DisegnoMin.Y >= DisegnoMax.Y Then
-            EseguiZoomEstensioni()
             Return
         End If
 
